@@ -1,5 +1,3 @@
-Imports Xunit
-
 ' Job 5: one PBS tax tier appended to the caller's array, with no session and no database.
 Public Class CalcTaxPBSTests
 
