@@ -883,24 +883,26 @@ Public Module clsUtilities
                         ' VB's And binds tighter than Or. A rule therefore applies when its mode
                         ' is "*", or when it is "C" and strTaxCat equals one of
                         ' TAX_CATEG_COD_1..6, or when it is "E" and strTaxCat equals none of the
-                        ' non-null codes. Modes "C" and "E" both need a non-empty category.
+                        ' non-null codes. Modes "C" and "E" both need a non-empty category. A null
+                        ' code reads as "", so it matches no category and excludes none.
                         If (myCODE_TAX_AUTH_RUL_ROW("RUL_APPLY_TO_CATEG_MOD") <> "!" And myCODE_TAX_AUTH_RUL_ROW("RUL_APPLY_TO_CATEG_MOD") = "*") _
                         Or (myCODE_TAX_AUTH_RUL_ROW("RUL_APPLY_TO_CATEG_MOD") = "C" And strTaxCat > "") And _
-                                (strTaxCat = myCODE_TAX_AUTH_RUL_ROW("TAX_CATEG_COD_1") Or _
-                                    strTaxCat = myCODE_TAX_AUTH_RUL_ROW("TAX_CATEG_COD_2") Or _
-                                    strTaxCat = myCODE_TAX_AUTH_RUL_ROW("TAX_CATEG_COD_3") Or _
-                                    strTaxCat = myCODE_TAX_AUTH_RUL_ROW("TAX_CATEG_COD_4") Or _
-                                    strTaxCat = myCODE_TAX_AUTH_RUL_ROW("TAX_CATEG_COD_5") Or _
-                                    strTaxCat = myCODE_TAX_AUTH_RUL_ROW("TAX_CATEG_COD_6")) _
+                                (strTaxCat = Convert.ToString(myCODE_TAX_AUTH_RUL_ROW("TAX_CATEG_COD_1")) Or _
+                                    strTaxCat = Convert.ToString(myCODE_TAX_AUTH_RUL_ROW("TAX_CATEG_COD_2")) Or _
+                                    strTaxCat = Convert.ToString(myCODE_TAX_AUTH_RUL_ROW("TAX_CATEG_COD_3")) Or _
+                                    strTaxCat = Convert.ToString(myCODE_TAX_AUTH_RUL_ROW("TAX_CATEG_COD_4")) Or _
+                                    strTaxCat = Convert.ToString(myCODE_TAX_AUTH_RUL_ROW("TAX_CATEG_COD_5")) Or _
+                                    strTaxCat = Convert.ToString(myCODE_TAX_AUTH_RUL_ROW("TAX_CATEG_COD_6"))) _
                         Or (myCODE_TAX_AUTH_RUL_ROW("RUL_APPLY_TO_CATEG_MOD") = "E" And strTaxCat > "" And _
-                                (strTaxCat <> myCODE_TAX_AUTH_RUL_ROW("TAX_CATEG_COD_1") Or IsDBNull(myCODE_TAX_AUTH_RUL_ROW("TAX_CATEG_COD_1")) = True) And _
-                                (strTaxCat <> myCODE_TAX_AUTH_RUL_ROW("TAX_CATEG_COD_2") Or IsDBNull(myCODE_TAX_AUTH_RUL_ROW("TAX_CATEG_COD_2")) = True) And _
-                                (strTaxCat <> myCODE_TAX_AUTH_RUL_ROW("TAX_CATEG_COD_3") Or IsDBNull(myCODE_TAX_AUTH_RUL_ROW("TAX_CATEG_COD_3")) = True) And _
-                                (strTaxCat <> myCODE_TAX_AUTH_RUL_ROW("TAX_CATEG_COD_4") Or IsDBNull(myCODE_TAX_AUTH_RUL_ROW("TAX_CATEG_COD_4")) = True) And _
-                                (strTaxCat <> myCODE_TAX_AUTH_RUL_ROW("TAX_CATEG_COD_5") Or IsDBNull(myCODE_TAX_AUTH_RUL_ROW("TAX_CATEG_COD_5")) = True) And _
-                                (strTaxCat <> myCODE_TAX_AUTH_RUL_ROW("TAX_CATEG_COD_6") Or IsDBNull(myCODE_TAX_AUTH_RUL_ROW("TAX_CATEG_COD_6")) = True)) _
+                                (strTaxCat <> Convert.ToString(myCODE_TAX_AUTH_RUL_ROW("TAX_CATEG_COD_1")) Or IsDBNull(myCODE_TAX_AUTH_RUL_ROW("TAX_CATEG_COD_1")) = True) And _
+                                (strTaxCat <> Convert.ToString(myCODE_TAX_AUTH_RUL_ROW("TAX_CATEG_COD_2")) Or IsDBNull(myCODE_TAX_AUTH_RUL_ROW("TAX_CATEG_COD_2")) = True) And _
+                                (strTaxCat <> Convert.ToString(myCODE_TAX_AUTH_RUL_ROW("TAX_CATEG_COD_3")) Or IsDBNull(myCODE_TAX_AUTH_RUL_ROW("TAX_CATEG_COD_3")) = True) And _
+                                (strTaxCat <> Convert.ToString(myCODE_TAX_AUTH_RUL_ROW("TAX_CATEG_COD_4")) Or IsDBNull(myCODE_TAX_AUTH_RUL_ROW("TAX_CATEG_COD_4")) = True) And _
+                                (strTaxCat <> Convert.ToString(myCODE_TAX_AUTH_RUL_ROW("TAX_CATEG_COD_5")) Or IsDBNull(myCODE_TAX_AUTH_RUL_ROW("TAX_CATEG_COD_5")) = True) And _
+                                (strTaxCat <> Convert.ToString(myCODE_TAX_AUTH_RUL_ROW("TAX_CATEG_COD_6")) Or IsDBNull(myCODE_TAX_AUTH_RUL_ROW("TAX_CATEG_COD_6")) = True)) _
                         Then
-                            If ((dblTaxableAmt >= myCODE_TAX_AUTH_RUL_ROW("MIN_UNIT_TXBL_AMT") Or Information.IsDBNull(myCODE_TAX_AUTH_RUL_ROW("MIN_UNIT_TXBL_AMT")) = True) And (dblTaxableAmt <= myCODE_TAX_AUTH_RUL_ROW("MAX_UNIT_TXBL_AMT") Or IsDBNull(myCODE_TAX_AUTH_RUL_ROW("MAX_UNIT_TXBL_AMT")) = True)) Then
+                            ' A null bound means no bound.
+                            If ((Information.IsDBNull(myCODE_TAX_AUTH_RUL_ROW("MIN_UNIT_TXBL_AMT")) = True OrElse dblTaxableAmt >= myCODE_TAX_AUTH_RUL_ROW("MIN_UNIT_TXBL_AMT")) And (IsDBNull(myCODE_TAX_AUTH_RUL_ROW("MAX_UNIT_TXBL_AMT")) = True OrElse dblTaxableAmt <= myCODE_TAX_AUTH_RUL_ROW("MAX_UNIT_TXBL_AMT"))) Then
                                 ' Each tier whose threshold the amount exceeds adds its percent of
                                 ' the whole amount, not of the excess. Example: 200, with
                                 ' TAX_AMT_OVR_1 = 0 at 6% and TAX_AMT_OVR_2 = 100 at 1%, gives 12
@@ -1041,7 +1043,7 @@ err_CalcTaxAmts_Continue:
             ' If several code rows match, each one rebuilds the array, so the last row decides the
             ' result.
             For Each row In ds.Tables(0).Rows
-                If ((row("PCT_2_B_USAGE_FLG") = "N" Or Information.IsDBNull(row("PCT_2_B_USAGE_FLG")) = True) And (row("PCT_3_B_USAGE_FLG") = "N" Or Information.IsDBNull(row("PCT_3_B_USAGE_FLG")) = True) And (row("PCT_4_B_USAGE_FLG") = "N" Or Information.IsDBNull(row("PCT_4_B_USAGE_FLG")) = True) And (row("PCT_5_B_USAGE_FLG") = "N" Or Information.IsDBNull(row("PCT_5_B_USAGE_FLG")) = True)) Then
+                If ((Convert.ToString(row("PCT_2_B_USAGE_FLG")) = "N" Or Information.IsDBNull(row("PCT_2_B_USAGE_FLG")) = True) And (Convert.ToString(row("PCT_3_B_USAGE_FLG")) = "N" Or Information.IsDBNull(row("PCT_3_B_USAGE_FLG")) = True) And (Convert.ToString(row("PCT_4_B_USAGE_FLG")) = "N" Or Information.IsDBNull(row("PCT_4_B_USAGE_FLG")) = True) And (Convert.ToString(row("PCT_5_B_USAGE_FLG")) = "N" Or Information.IsDBNull(row("PCT_5_B_USAGE_FLG")) = True)) Then
                     arrTaxAmts = CalcTaxPBS_OnlyPctA(strTaxCode, dblTaxableAmt)
 
                 Else

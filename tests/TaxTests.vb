@@ -88,6 +88,17 @@ Public Class TaxTests
     End Sub
 
     <Fact>
+    Public Sub CP_NullCategoriesAndBounds()
+        NewRequest("CP")
+        Authority("X", 1, "A")
+        Rule("A", 1, "*", 6)
+        Rule("A", 2, "E", 2, {"FOOD"}, 0, 999999)
+
+        Assert.Equal({6.0, 2.0}, Amounts(CalcTaxAmts(100, "X", "TOOLS")))
+        Assert.Equal({6.0, 0}, Amounts(CalcTaxAmts(100, "X", "FOOD")))
+    End Sub
+
+    <Fact>
     Public Sub OtherPlatform_ReturnsNothing()
         NewRequest("GP")
         Assert.Null(CalcTaxAmts(100, "X", "*"))
@@ -131,6 +142,16 @@ Public Class TaxTests
         Assert.Equal({0, 75.0, 25, 60, 0, 0}, Amounts(entries))
         ' Tier 3's account has a null part: it is left blank, and its amount still computed.
         Assert.Equal({Nothing, "11-230000", "12-230000", "", "14-230000", "15-230000"}, Enumerable.Range(0, 6).Select(Function(i) entries(3, i)))
+    End Sub
+
+    <Fact>
+    Public Sub PBS_NullUsageFlagsOnUnusedTiers()
+        NewRequest("PBS")
+        TaxCode("T3", {5, 0, 0, 0, Nothing}, {2, 100, 0, 0, "N"}, Unused(Nothing), Unused(Nothing), Unused(Nothing))
+        TaxCode("T4", {5, 0, 0, 0, Nothing}, {2, 0, 1, 1000, "Y"}, {4, 0, 0, 0, Nothing}, Unused(Nothing), Unused(Nothing))
+
+        Assert.Equal({15.0, 4, 0, 0, 0}, Amounts(CalcTaxAmts(300, "T3", "")))
+        Assert.Equal({0, 75.0, 25, 60, 0, 0}, Amounts(CalcTaxAmts(1500, "T4", "")))
     End Sub
 
 End Class
