@@ -838,7 +838,9 @@ Public Module clsUtilities
             intSubLen = ds_SY_COMP.Tables(0).Rows(ds_SY_COMP.Tables(0).Rows.Count - 1)("PFT_CTR_LEN")
         End If
 
-        ds_TAX_PRFX_VAL = "PS_STR_CFG_PS"
+        ' No profit-center account is read here, so the value stays empty and every rule, method S
+        ' included, keeps its own TAX_ACCT_NO.
+        ds_TAX_PRFX_VAL = ""
 
 
         'get tax authority from tax code
@@ -877,7 +879,7 @@ Public Module clsUtilities
                     ' When the first rule's mode is "C" and the caller passed "*", that rule's
                     ' TAX_CATEG_COD_1 becomes the category for every later rule and authority in
                     ' this call.
-                    If ds_SY_TAX_AUTH_RUL.Tables(0).Rows(0).Item("RUL_APPLY_TO_CATEG_MOD") = "C" And strTaxCat = "*" Then strTaxCat = ds_SY_TAX_AUTH_RUL.Tables(0).Rows(0).Item("TAX_CATEG_COD_1")
+                    If ds_SY_TAX_AUTH_RUL.Tables(0).Rows(0).Item("RUL_APPLY_TO_CATEG_MOD") = "C" And strTaxCat = "*" Then strTaxCat = Convert.ToString(ds_SY_TAX_AUTH_RUL.Tables(0).Rows(0).Item("TAX_CATEG_COD_1"))
                     Dim myCODE_TAX_AUTH_RUL_ROW As DataRow
                     For Each myCODE_TAX_AUTH_RUL_ROW In ds_SY_TAX_AUTH_RUL.Tables(0).Rows
                         ' VB's And binds tighter than Or. A rule therefore applies when its mode
@@ -1160,7 +1162,8 @@ err_CalcTaxAmts_Continue:
             Dim row As DataRow
             For Each row In ds.Tables(0).Rows
                 ' On Error Resume Next stays in force for the rest of the method, so a failing
-                ' statement is skipped instead of ending the call.
+                ' statement is skipped instead of ending the call. taxAmt is reset after each tier,
+                ' so a tier whose calculation fails (a null rate or threshold) stores 0.
                 On Error Resume Next
                 If dblTaxableAmt < 0 Then
                     bolChgToNegVal = True
@@ -1180,6 +1183,7 @@ err_CalcTaxAmts_Continue:
                 arrTaxAmts(1, intTaxCnt) = ""
                 arrTaxAmts(2, intTaxCnt) = ""
                 arrTaxAmts(3, intTaxCnt) = row("TAX_ACCT_1_PC1") & row("TAX_ACCT_1_PC2") & row("TAX_ACCT_1_MAIN") & row("TAX_ACCT_1_SUB")
+                taxAmt = 0
                 intTaxCnt = intTaxCnt + 1
 
                 If dblTaxableAmt > row("PCT_2_A_AMT_OVER") Then
@@ -1192,6 +1196,7 @@ err_CalcTaxAmts_Continue:
                 arrTaxAmts(1, intTaxCnt) = ""
                 arrTaxAmts(2, intTaxCnt) = ""
                 arrTaxAmts(3, intTaxCnt) = row("TAX_ACCT_2_PC1") & row("TAX_ACCT_2_PC2") & row("TAX_ACCT_2_MAIN") & row("TAX_ACCT_2_SUB")
+                taxAmt = 0
                 intTaxCnt = intTaxCnt + 1
 
                 If dblTaxableAmt > row("PCT_3_A_AMT_OVER") Then
@@ -1204,6 +1209,7 @@ err_CalcTaxAmts_Continue:
                 arrTaxAmts(1, intTaxCnt) = ""
                 arrTaxAmts(2, intTaxCnt) = ""
                 arrTaxAmts(3, intTaxCnt) = row("TAX_ACCT_3_PC1") & row("TAX_ACCT_3_PC2") & row("TAX_ACCT_3_MAIN") & row("TAX_ACCT_3_SUB")
+                taxAmt = 0
                 intTaxCnt = intTaxCnt + 1
 
                 If dblTaxableAmt > row("PCT_4_A_AMT_OVER") Then
@@ -1216,6 +1222,7 @@ err_CalcTaxAmts_Continue:
                 arrTaxAmts(1, intTaxCnt) = ""
                 arrTaxAmts(2, intTaxCnt) = ""
                 arrTaxAmts(3, intTaxCnt) = row("TAX_ACCT_4_PC1") & row("TAX_ACCT_4_PC2") & row("TAX_ACCT_4_MAIN") & row("TAX_ACCT_4_SUB")
+                taxAmt = 0
                 intTaxCnt = intTaxCnt + 1
 
                 If dblTaxableAmt > row("PCT_5_A_AMT_OVER") Then
@@ -1228,6 +1235,7 @@ err_CalcTaxAmts_Continue:
                 arrTaxAmts(1, intTaxCnt) = ""
                 arrTaxAmts(2, intTaxCnt) = ""
                 arrTaxAmts(3, intTaxCnt) = row("TAX_ACCT_5_PC1") & row("TAX_ACCT_5_PC2") & row("TAX_ACCT_5_MAIN") & row("TAX_ACCT_5_SUB")
+                taxAmt = 0
                 intTaxCnt = intTaxCnt + 1
 
             Next
@@ -1289,9 +1297,9 @@ err_CalcTaxAmts_Continue:
 
         If CALC_USAGE_FLG = "Y" Then
             ' Flag "Y" up to and including the B threshold applies only the A rate to the amount
-            ' above the A threshold.
+            ' above the A threshold, or 0 when the amount does not exceed it.
             If dblTaxableAmt <= CALC_TAX_PCT_B_AMT_OVER Then
-                TaxAmt = Math.Round((CALC_TAX_PCT_A * 0.01) * (dblTaxableAmt - CALC_TAX_PCT_A_AMT_OVER), 2)
+                If dblTaxableAmt > CALC_TAX_PCT_A_AMT_OVER Then TaxAmt = Math.Round((CALC_TAX_PCT_A * 0.01) * (dblTaxableAmt - CALC_TAX_PCT_A_AMT_OVER), 2)
                 ReDim Preserve strTaxAmts(3, taxAmtCnt)
                 If bolChgToNegVal = True Then TaxAmt = TaxAmt * -1
                 strTaxAmts(0, taxAmtCnt) = TaxAmt

@@ -25,6 +25,8 @@ Public Class CalcTaxPBSTests
         Assert.Equal(25.0, CDbl(Run(500, "Y", 5, 3, 0, 1000)(0, 1)))
         Assert.Equal(50.0, CDbl(Run(1000, "Y", 5, 3, 0, 1000)(0, 1)))
         Assert.Equal(65.0, CDbl(Run(1500, "Y", 5, 3, 0, 1000)(0, 1)))
+        ' Not above the A threshold, nothing is taxed.
+        Assert.Equal(0.0, CDbl(Run(50, "Y", 5, 3, 100, 1000)(0, 1)))
     End Sub
 
     <Fact>

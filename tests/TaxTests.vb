@@ -9,10 +9,10 @@ Public Class TaxTests
     ' A CP rule with its first tier over 0 at pct; categories, bounds and further tiers as given.
     Private Shared Sub Rule(auth As String, seq As Integer, mode As String, pct As Double, Optional categories As String() = Nothing,
                             Optional minAmt As Object = Nothing, Optional maxAmt As Object = Nothing, Optional taxable As String = "N",
-                            Optional over2 As Double = 999999, Optional pct2 As Double = 0)
+                            Optional over2 As Double = 999999, Optional pct2 As Double = 0, Optional method As String = "A")
         Dim values As New List(Of Object) From {"AUTH_COD", auth, "RUL_SEQ_NO", seq, "RUL_COD", auth & "-R" & seq, "RUL_APPLY_TO_CATEG_MOD", mode,
             "MIN_UNIT_TXBL_AMT", minAmt, "MAX_UNIT_TXBL_AMT", maxAmt, "TAX_AMT_OVR_1", 0, "TAX_PCT_1", pct, "TAX_AMT_OVR_2", over2, "TAX_PCT_2", pct2,
-            "TAX_AMT_OVR_3", 999999, "TAX_PCT_3", 0, "TAX_IS_TXBL", taxable, "TAX_ACCT_NO", "2300-" & auth, "TAX_METH", "A"}
+            "TAX_AMT_OVR_3", 999999, "TAX_PCT_3", 0, "TAX_IS_TXBL", taxable, "TAX_ACCT_NO", "2300-" & auth, "TAX_METH", method}
         If categories IsNot Nothing Then
             For i = 0 To categories.Length - 1
                 values.AddRange({"TAX_CATEG_COD_" & (i + 1), categories(i)})
@@ -36,6 +36,16 @@ Public Class TaxTests
         Assert.Equal({14.0, 4.0}, Amounts(entries))
         Assert.Equal({"STATE", "STATE-R1", "2300-STATE"}, {entries(1, 0), entries(2, 0), entries(3, 0)})
         Assert.Equal({"CITY", "CITY-R1", "2300-CITY"}, {entries(1, 1), entries(2, 1), entries(3, 1)})
+    End Sub
+
+    <Fact>
+    Public Sub CP_MethodS_KeepsTheRuleAccount()
+        NewRequest("CP")
+        Insert(Erp, "SY_COMP", "KEY_ID", "1", "MAIN_ACCT_START", 1, "MAIN_ACCT_LEN", 4, "PFT_CTR_START", 5, "PFT_CTR_LEN", 3)
+        Authority("X", 1, "A")
+        Rule("A", 1, "*", 5, NoCategories, 0, 999999, method:="S")
+
+        Assert.Equal("2300-A", CalcTaxAmts(100, "X", "*")(3, 0))
     End Sub
 
     <Fact>
@@ -93,9 +103,13 @@ Public Class TaxTests
         Authority("X", 1, "A")
         Rule("A", 1, "*", 6)
         Rule("A", 2, "E", 2, {"FOOD"}, 0, 999999)
+        Authority("X", 2, "B")
+        Rule("B", 1, "C", 3, {Nothing, "FOOD"}, 0, 999999)
 
-        Assert.Equal({6.0, 2.0}, Amounts(CalcTaxAmts(100, "X", "TOOLS")))
-        Assert.Equal({6.0, 0}, Amounts(CalcTaxAmts(100, "X", "FOOD")))
+        Assert.Equal({6.0, 2.0, 0}, Amounts(CalcTaxAmts(100, "X", "TOOLS")))
+        Assert.Equal({6.0, 0, 3.0}, Amounts(CalcTaxAmts(100, "X", "FOOD")))
+        ' A first rule in mode C whose first category is null gives "*" no category.
+        Assert.Equal({6.0, 2.0, 0}, Amounts(CalcTaxAmts(100, "X", "*")))
     End Sub
 
     <Fact>
@@ -145,9 +159,10 @@ Public Class TaxTests
     End Sub
 
     <Fact>
-    Public Sub PBS_NullUsageFlagsOnUnusedTiers()
+    Public Sub PBS_NullUsageFlagsAndRatesOnUnusedTiers()
         NewRequest("PBS")
-        TaxCode("T3", {5, 0, 0, 0, Nothing}, {2, 100, 0, 0, "N"}, Unused(Nothing), Unused(Nothing), Unused(Nothing))
+        ' Tier 3's null rate gives 0, not tier 2's amount again.
+        TaxCode("T3", {5, 0, 0, 0, Nothing}, {2, 100, 0, 0, "N"}, {Nothing, 0, 0, 0, Nothing}, Unused(Nothing), Unused(Nothing))
         TaxCode("T4", {5, 0, 0, 0, Nothing}, {2, 0, 1, 1000, "Y"}, {4, 0, 0, 0, Nothing}, Unused(Nothing), Unused(Nothing))
 
         Assert.Equal({15.0, 4, 0, 0, 0}, Amounts(CalcTaxAmts(300, "T3", "")))
