@@ -684,6 +684,7 @@ Public Module clsUtilities
                 strBodyText = strBodyText & myStringArray(i)
             End If
         Next
+        If bolTblHasRows = True Then strBodyText = strBodyText & "</tbody> </table> "
 
         ' These replacements run over the whole built body, including note text inserted above,
         ' because HtmlEncode leaves '#' unchanged. Each value is HTML-encoded, but the layout text
