@@ -27,7 +27,7 @@ Public Module clsUtilities
         Dim sql_select As String
         Dim row As DataRow
         Dim strCust_No As String = ""
-        Dim strCustName As String = ""
+        Dim strCustNo As String = ""
         Dim strOpenDate As String = ""
         Dim strCustPONo As String = ""
         Dim strWrkRqstCont As String = ""
@@ -50,13 +50,13 @@ Public Module clsUtilities
         Dim strEqLoc As String = ""
         Dim strImgFNam As String = ""
         Dim strImgCaption As String = ""
-        Dim strNAM As String = ""
-        Dim strSVC_CNTCT As String = ""
-        Dim strSVC_CNTCT2 As String = ""
-        Dim strSVC_PHONE As String = ""
-        Dim strSVC_PHONE2 As String = ""
-        Dim strSVC_EMAIL As String = ""
-        Dim strSVC_EMAIL2 As String = ""
+        Dim strCustName As String = ""
+        Dim strCustAddr1 As String = ""
+        Dim strCustAddr2 As String = ""
+        Dim strCustCityStZip As String = ""
+        Dim strCustContact1 As String = ""
+        Dim strCustContact2 As String = ""
+        Dim strCustPhone1 As String = ""
         Dim strCompDsplyNam As String = ""
         Dim strCOMP_R_SLIN1 As String = ""
         Dim strCOMP_R_SLIN2 As String = ""
@@ -64,9 +64,9 @@ Public Module clsUtilities
         Dim strPHONE_NO As String = ""
         Dim strEMAIL As String = ""
         Dim strEMAIL2 As String = ""
-        Dim strCUsr1 As String = ""
-        Dim strCUsr2 As String = ""
-        Dim strCusr3 As String = ""
+        Dim strCustPhone2 As String = ""
+        Dim strCustEmail1 As String = ""
+        Dim strCustEmail2 As String = ""
         Dim strCUsr4 As String = ""
         Dim strSigName As String = ""
         Dim strSigDate As String = ""
@@ -121,9 +121,8 @@ Public Module clsUtilities
 
         sql_adapt.Fill(dataTable)
         If dataTable.Rows.Count > 0 Then
-            ' CUSTOMER is the customer key. strCustName feeds @CUSTOMER, @CUST_NO and #CUSTNO#;
-            ' the display name is strNAM.
-            strCustName = Convert.ToString(dataTable.Rows(0).Item("CUSTOMER"))
+            ' CUSTOMER is the customer key; the display name is read from the customer table below.
+            strCustNo = Convert.ToString(dataTable.Rows(0).Item("CUSTOMER"))
             custAddID = Convert.ToString(dataTable.Rows(0).Item("ADDRESS_ID"))
             wOSiteName = Convert.ToString(dataTable.Rows(0).Item("SVC_SITE_NAME"))
             ' Unlike INSTALL_DATE below, OPEN_DATE is converted without a null check, so the work
@@ -185,7 +184,7 @@ Public Module clsUtilities
 
         dataTable.Dispose()
         sql_command.CommandText = sqlcmd
-        SetSqlParam(sql_command, "@CUSTOMER", strCustName)
+        SetSqlParam(sql_command, "@CUSTOMER", strCustNo)
         SetSqlParam(sql_command, "@ADDRESS_ID", custAddID)
         SetSqlParam(sql_command, "@MODEL_ID", eqptMod)
         ' The command now carries @WO_NO plus these four parameters, and later queries on it keep
@@ -266,7 +265,7 @@ Public Module clsUtilities
         End If
 
         Dim sql_command_CUST As New SqlCommand(sqlcmd, sql_conn)
-        SetSqlParam(sql_command_CUST, "@CUST_NO", strCustName)
+        SetSqlParam(sql_command_CUST, "@CUST_NO", strCustNo)
 
         dataTable.Dispose()
         sql_adapt.Dispose()
@@ -274,33 +273,28 @@ Public Module clsUtilities
         dataTable.Clear()
         sql_adapt.Fill(dataTable)
         If dataTable.Rows.Count > 0 Then
-            ' The variable names do not match their content here. strSVC_CNTCT and strSVC_CNTCT2
-            ' take the address lines, and strSVC_PHONE takes the city-state-zip line.
-            ' strSVC_PHONE2 and strSVC_EMAIL take the contacts, strSVC_EMAIL2 and strCUsr1 the
-            ' phones, and strCUsr2 and strCusr3 the e-mails. The replacements at the end rely on
-            ' this mapping.
             If System.Web.HttpContext.Current.Session("Platform") = "PBS" Then
-                strNAM = Convert.ToString(dataTable.Rows(0).Item("CUST_NAM"))
-                strSVC_CNTCT = Convert.ToString(dataTable.Rows(0).Item("ADDR_1"))
-                strSVC_CNTCT2 = Convert.ToString(dataTable.Rows(0).Item("ADDR_2"))
-                strSVC_PHONE = Convert.ToString(dataTable.Rows(0).Item("CITY")) & ", " & Convert.ToString(dataTable.Rows(0).Item("STATE")) & " " & Convert.ToString(dataTable.Rows(0).Item("ZIPCODE"))
-                strSVC_PHONE2 = Convert.ToString(dataTable.Rows(0).Item("PRIMARY_CONTACT"))
-                strSVC_EMAIL = Convert.ToString(dataTable.Rows(0).Item("SECONDARY_CONTACT"))
-                strSVC_EMAIL2 = Convert.ToString(dataTable.Rows(0).Item("PRIMARY_PHONE"))
-                strCUsr1 = Convert.ToString(dataTable.Rows(0).Item("SECONDARY_PHONE"))
-                strCUsr2 = Convert.ToString(dataTable.Rows(0).Item("PRIMARY_EMAIL"))
-                strCusr3 = Convert.ToString(dataTable.Rows(0).Item("SECONDARY_EMAIL"))
+                strCustName = Convert.ToString(dataTable.Rows(0).Item("CUST_NAM"))
+                strCustAddr1 = Convert.ToString(dataTable.Rows(0).Item("ADDR_1"))
+                strCustAddr2 = Convert.ToString(dataTable.Rows(0).Item("ADDR_2"))
+                strCustCityStZip = Convert.ToString(dataTable.Rows(0).Item("CITY")) & ", " & Convert.ToString(dataTable.Rows(0).Item("STATE")) & " " & Convert.ToString(dataTable.Rows(0).Item("ZIPCODE"))
+                strCustContact1 = Convert.ToString(dataTable.Rows(0).Item("PRIMARY_CONTACT"))
+                strCustContact2 = Convert.ToString(dataTable.Rows(0).Item("SECONDARY_CONTACT"))
+                strCustPhone1 = Convert.ToString(dataTable.Rows(0).Item("PRIMARY_PHONE"))
+                strCustPhone2 = Convert.ToString(dataTable.Rows(0).Item("SECONDARY_PHONE"))
+                strCustEmail1 = Convert.ToString(dataTable.Rows(0).Item("PRIMARY_EMAIL"))
+                strCustEmail2 = Convert.ToString(dataTable.Rows(0).Item("SECONDARY_EMAIL"))
             Else
-                strNAM = Convert.ToString(dataTable.Rows(0).Item("NAM"))
-                strSVC_CNTCT = Convert.ToString(dataTable.Rows(0).Item("ADRS_1"))
-                strSVC_CNTCT2 = Convert.ToString(dataTable.Rows(0).Item("ADRS_2"))
-                strSVC_PHONE = Convert.ToString(dataTable.Rows(0).Item("CITY")) & ", " & Convert.ToString(dataTable.Rows(0).Item("STATE")) & " " & Convert.ToString(dataTable.Rows(0).Item("ZIP_COD"))
-                strSVC_PHONE2 = Convert.ToString(dataTable.Rows(0).Item("CONTCT_1"))
-                strSVC_EMAIL = Convert.ToString(dataTable.Rows(0).Item("CONTCT_2"))
-                strSVC_EMAIL2 = Convert.ToString(dataTable.Rows(0).Item("PHONE_1"))
-                strCUsr1 = Convert.ToString(dataTable.Rows(0).Item("PHONE_2"))
-                strCUsr2 = Convert.ToString(dataTable.Rows(0).Item("EMAIL_ADRS_1"))
-                strCusr3 = Convert.ToString(dataTable.Rows(0).Item("EMAIL_ADRS_2"))
+                strCustName = Convert.ToString(dataTable.Rows(0).Item("NAM"))
+                strCustAddr1 = Convert.ToString(dataTable.Rows(0).Item("ADRS_1"))
+                strCustAddr2 = Convert.ToString(dataTable.Rows(0).Item("ADRS_2"))
+                strCustCityStZip = Convert.ToString(dataTable.Rows(0).Item("CITY")) & ", " & Convert.ToString(dataTable.Rows(0).Item("STATE")) & " " & Convert.ToString(dataTable.Rows(0).Item("ZIP_COD"))
+                strCustContact1 = Convert.ToString(dataTable.Rows(0).Item("CONTCT_1"))
+                strCustContact2 = Convert.ToString(dataTable.Rows(0).Item("CONTCT_2"))
+                strCustPhone1 = Convert.ToString(dataTable.Rows(0).Item("PHONE_1"))
+                strCustPhone2 = Convert.ToString(dataTable.Rows(0).Item("PHONE_2"))
+                strCustEmail1 = Convert.ToString(dataTable.Rows(0).Item("EMAIL_ADRS_1"))
+                strCustEmail2 = Convert.ToString(dataTable.Rows(0).Item("EMAIL_ADRS_2"))
             End If
         End If
 
@@ -691,22 +685,22 @@ Public Module clsUtilities
         ' itself is not.
         strBodyText = Replace(strBodyText, "#WONO#", HtmlText(System.Web.HttpContext.Current.Session("WO_NO")))
         strBodyText = Replace(strBodyText, "#OPENDATE#", HtmlText(wOOpenDate))
-        strBodyText = Replace(strBodyText, "#CUSTNO#", HtmlText(strCustName))
+        strBodyText = Replace(strBodyText, "#CUSTNO#", HtmlText(strCustNo))
         strBodyText = Replace(strBodyText, "#SVCADDRID#", HtmlText(custAddID))
         strBodyText = Replace(strBodyText, "#PONO#", HtmlText(wOPONo))
         strBodyText = Replace(strBodyText, "#TERMS#", HtmlText(wOTermsCode))
         strBodyText = Replace(strBodyText, "#WOCONTACT#", HtmlText(woContact1))
         strBodyText = Replace(strBodyText, "#WOPHONE#", HtmlText(wOPhone1))
-        strBodyText = Replace(strBodyText, "#CUSTNAME#", HtmlText(strNAM))
-        strBodyText = Replace(strBodyText, "#CUSTADDRESS1#", HtmlText(strSVC_CNTCT))
-        strBodyText = Replace(strBodyText, "#CUSTADDRESS2#", HtmlText(strSVC_CNTCT2))
-        strBodyText = Replace(strBodyText, "#CUSTCITYSTZIP#", HtmlText(strSVC_PHONE))
-        strBodyText = Replace(strBodyText, "#CUSTCONTACT1#", HtmlText(strSVC_PHONE2))
-        strBodyText = Replace(strBodyText, "#CUSTCONTACT2#", HtmlText(strSVC_EMAIL))
-        strBodyText = Replace(strBodyText, "#CUSTPHONE1#", HtmlText(strSVC_EMAIL2))
-        strBodyText = Replace(strBodyText, "#CUSTPHONE2#", HtmlText(strCUsr1))
-        strBodyText = Replace(strBodyText, "#CUSTEMAIL1#", HtmlText(strCUsr2))
-        strBodyText = Replace(strBodyText, "#CUSTEMAIL2#", HtmlText(strCusr3))
+        strBodyText = Replace(strBodyText, "#CUSTNAME#", HtmlText(strCustName))
+        strBodyText = Replace(strBodyText, "#CUSTADDRESS1#", HtmlText(strCustAddr1))
+        strBodyText = Replace(strBodyText, "#CUSTADDRESS2#", HtmlText(strCustAddr2))
+        strBodyText = Replace(strBodyText, "#CUSTCITYSTZIP#", HtmlText(strCustCityStZip))
+        strBodyText = Replace(strBodyText, "#CUSTCONTACT1#", HtmlText(strCustContact1))
+        strBodyText = Replace(strBodyText, "#CUSTCONTACT2#", HtmlText(strCustContact2))
+        strBodyText = Replace(strBodyText, "#CUSTPHONE1#", HtmlText(strCustPhone1))
+        strBodyText = Replace(strBodyText, "#CUSTPHONE2#", HtmlText(strCustPhone2))
+        strBodyText = Replace(strBodyText, "#CUSTEMAIL1#", HtmlText(strCustEmail1))
+        strBodyText = Replace(strBodyText, "#CUSTEMAIL2#", HtmlText(strCustEmail2))
         strBodyText = Replace(strBodyText, "#SITENAME#", HtmlText(wOSiteName))
         strBodyText = Replace(strBodyText, "#SITEADDRESS1#", HtmlText(wOSiteAddr1))
         strBodyText = Replace(strBodyText, "#SITEADDRESS2#", HtmlText(wOSiteAddr2))
