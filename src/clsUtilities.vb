@@ -57,12 +57,12 @@ Public Module clsUtilities
         Dim strCustContact1 As String = ""
         Dim strCustContact2 As String = ""
         Dim strCustPhone1 As String = ""
-        Dim strCompDsplyNam As String = ""
-        Dim strCOMP_R_SLIN1 As String = ""
-        Dim strCOMP_R_SLIN2 As String = ""
+        Dim strCompAddr1 As String = ""
+        Dim strCompAddr2 As String = ""
+        Dim strCompCityStZip As String = ""
         Dim strCOMP_R_SLIN3 As String = ""
-        Dim strPHONE_NO As String = ""
-        Dim strEMAIL As String = ""
+        Dim strCompPhone As String = ""
+        Dim strCompEmail As String = ""
         Dim strEMAIL2 As String = ""
         Dim strCustPhone2 As String = ""
         Dim strCustEmail1 As String = ""
@@ -316,19 +316,19 @@ Public Module clsUtilities
         sql_adapt.Fill(dataTable)
         If dataTable.Rows.Count > 0 Then
             If System.Web.HttpContext.Current.Session("Platform") = "PBS" Then
-                ' strCompDsplyNam takes the first address line; #COMPANYNAME# comes from the
+                ' COMP_DSPLY_NAM is not used; #COMPANYNAME# comes from the
                 ' session. PBS has no company e-mail, so #COMPANYEMAIL# is blank there.
-                strCompDsplyNam = Convert.ToString(dataTable.Rows(0).Item("COMP_ADDR_LIN_1"))
-                strCOMP_R_SLIN1 = Convert.ToString(dataTable.Rows(0).Item("COMP_ADDR_LIN_2"))
-                strCOMP_R_SLIN2 = Convert.ToString(dataTable.Rows(0).Item("COMP_ADDR_LIN_3"))
-                strPHONE_NO = Convert.ToString(dataTable.Rows(0).Item("COMP_PHONE_NO"))
-                strEMAIL = ""
+                strCompAddr1 = Convert.ToString(dataTable.Rows(0).Item("COMP_ADDR_LIN_1"))
+                strCompAddr2 = Convert.ToString(dataTable.Rows(0).Item("COMP_ADDR_LIN_2"))
+                strCompCityStZip = Convert.ToString(dataTable.Rows(0).Item("COMP_ADDR_LIN_3"))
+                strCompPhone = Convert.ToString(dataTable.Rows(0).Item("COMP_PHONE_NO"))
+                strCompEmail = ""
             Else
-                strCompDsplyNam = Convert.ToString(dataTable.Rows(0).Item("ADRS_1"))
-                strCOMP_R_SLIN1 = Convert.ToString(dataTable.Rows(0).Item("ADRS_2"))
-                strCOMP_R_SLIN2 = Convert.ToString(dataTable.Rows(0).Item("CITY")) & ", " & Convert.ToString(dataTable.Rows(0).Item("STATE")) & " " & Convert.ToString(dataTable.Rows(0).Item("ZIP_COD"))
-                strPHONE_NO = Convert.ToString(dataTable.Rows(0).Item("PHONE_1"))
-                strEMAIL = Convert.ToString(dataTable.Rows(0).Item("EMAIL_ADRS_1"))
+                strCompAddr1 = Convert.ToString(dataTable.Rows(0).Item("ADRS_1"))
+                strCompAddr2 = Convert.ToString(dataTable.Rows(0).Item("ADRS_2"))
+                strCompCityStZip = Convert.ToString(dataTable.Rows(0).Item("CITY")) & ", " & Convert.ToString(dataTable.Rows(0).Item("STATE")) & " " & Convert.ToString(dataTable.Rows(0).Item("ZIP_COD"))
+                strCompPhone = Convert.ToString(dataTable.Rows(0).Item("PHONE_1"))
+                strCompEmail = Convert.ToString(dataTable.Rows(0).Item("EMAIL_ADRS_1"))
             End If
         End If
 
@@ -673,7 +673,7 @@ Public Module clsUtilities
                         strBodyText = strBodyText & """>"
                     End If
                 End If
-            ElseIf InStr(myStringArray(i), "COMPANYADDR2") > 0 And strCOMP_R_SLIN1 = "" And UBound(Split(myStringArray(i), "#")) = 2 Then
+            ElseIf InStr(myStringArray(i), "COMPANYADDR2") > 0 And strCompAddr2 = "" And UBound(Split(myStringArray(i), "#")) = 2 Then
             Else
                 strBodyText = strBodyText & myStringArray(i)
             End If
@@ -727,11 +727,11 @@ Public Module clsUtilities
         strBodyText = Replace(strBodyText, "#SIGNAME#", HtmlText(strSigName))
         strBodyText = Replace(strBodyText, "#SIGDATE#", HtmlText(strSigDate))
         strBodyText = Replace(strBodyText, "#COMPANYNAME#", HtmlText(System.Web.HttpContext.Current.Session("CompanyName")))
-        strBodyText = Replace(strBodyText, "#COMPANYADDR1#", HtmlText(strCompDsplyNam))
-        strBodyText = Replace(strBodyText, "#COMPANYADDR2#", HtmlText(strCOMP_R_SLIN1))
-        strBodyText = Replace(strBodyText, "#COMPANYCITYSTZIP#", HtmlText(strCOMP_R_SLIN2))
-        strBodyText = Replace(strBodyText, "#COMPANYPHONE#", HtmlText(strPHONE_NO))
-        strBodyText = Replace(strBodyText, "#COMPANYEMAIL#", HtmlText(strEMAIL))
+        strBodyText = Replace(strBodyText, "#COMPANYADDR1#", HtmlText(strCompAddr1))
+        strBodyText = Replace(strBodyText, "#COMPANYADDR2#", HtmlText(strCompAddr2))
+        strBodyText = Replace(strBodyText, "#COMPANYCITYSTZIP#", HtmlText(strCompCityStZip))
+        strBodyText = Replace(strBodyText, "#COMPANYPHONE#", HtmlText(strCompPhone))
+        strBodyText = Replace(strBodyText, "#COMPANYEMAIL#", HtmlText(strCompEmail))
 
 
         sql_conn_SV.Close()
