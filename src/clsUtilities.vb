@@ -73,7 +73,7 @@ Public Module clsUtilities
         Dim strSigImage As String = ""
         Dim strBase64SigImage As String = ""
 
-        Dim dtInvcNotes As New DataTable
+        Dim dtLaborNotes As New DataTable
         Dim strSQL As String
 
         Dim sigBin() As Byte
@@ -436,7 +436,7 @@ Public Module clsUtilities
                 strBodyText = strBodyText & "<br> "
             ElseIf myStringArray(i) = "#PARTS#" Or myStringArray(i) = "#PARTSNOPRICE#" Then
                 If bolTblCreated = False Then
-                    strBodyText = strBodyText & "<table border=""" & 0 & """ cellpadding=""" & 6 & """ cellspacing=""" & 1 & """ style=""background-color:#E6E6FA;border-style:hidden;"" width=""80%"">"
+                    strBodyText = strBodyText & "<table border=""0"" cellpadding=""6"" cellspacing=""1"" style=""background-color:#E6E6FA;border-style:hidden;"" width=""80%"">"
                     strBodyText = strBodyText & "<tbody> "
                     strBodyText = strBodyText & "<tr> "
                     strBodyText = strBodyText & "<td><strong>Qty</strong></td> "
@@ -491,7 +491,7 @@ Public Module clsUtilities
 
             ElseIf myStringArray(i) = "#LABOR#" Or myStringArray(i) = "#LABORWITHNOTES#" Or myStringArray(i) = "#LABORNOPRICE#" Or myStringArray(i) = "#LABORWITHNOTESNOPRICE#" Then
                 If bolTblCreated = False Then
-                    strBodyText = strBodyText & "<table border=""" & 0 & """ cellpadding=""" & 6 & """ cellspacing=""" & 1 & """ style=""background-color:#E6E6FA;border-style:hidden;"" width=""80%"">"
+                    strBodyText = strBodyText & "<table border=""0"" cellpadding=""6"" cellspacing=""1"" style=""background-color:#E6E6FA;border-style:hidden;"" width=""80%"">"
                     strBodyText = strBodyText & "<tbody> "
                     strBodyText = strBodyText & "<tr> "
                     strBodyText = strBodyText & "<td><strong>Qty</strong></td> "
@@ -555,10 +555,10 @@ Public Module clsUtilities
                             ' Labor notes go into their own table because the loop is still
                             ' walking dataTable's rows. Refilling dataTable here would change the
                             ' collection being enumerated.
-                            dtInvcNotes.Clear()
-                            sql_adapt.Fill(dtInvcNotes)
-                            If dtInvcNotes.Rows.Count > 0 Then
-                                For Each row1 In dtInvcNotes.Rows
+                            dtLaborNotes.Clear()
+                            sql_adapt.Fill(dtLaborNotes)
+                            If dtLaborNotes.Rows.Count > 0 Then
+                                For Each row1 In dtLaborNotes.Rows
                                     If IsDBNull(row1.Item("PRT_ON_INVOICE")) Then
                                     Else
                                         If row1.Item("PRT_ON_INVOICE") = "Y" Then
@@ -586,7 +586,7 @@ Public Module clsUtilities
             ElseIf myStringArray(i) = "#MISCCHGS#" Or myStringArray(i) = "#MISCCHGSNOPRICE#" Then
 
                 If bolTblCreated = False Then
-                    strBodyText = strBodyText & "<table border=""" & 0 & """ cellpadding=""" & 6 & """ cellspacing=""" & 1 & """ style=""background-color:#E6E6FA;border-style:hidden;"" width=""80%"">"
+                    strBodyText = strBodyText & "<table border=""0"" cellpadding=""6"" cellspacing=""1"" style=""background-color:#E6E6FA;border-style:hidden;"" width=""80%"">"
                     strBodyText = strBodyText & "<tbody> "
                     strBodyText = strBodyText & "<tr> "
                     strBodyText = strBodyText & "<td><strong>Qty</strong></td> "
@@ -627,7 +627,7 @@ Public Module clsUtilities
             ElseIf myStringArray(i) = "#TOTALCHGS#" Then
 
                 If bolTblCreated = False Then
-                    strBodyText = strBodyText & "<table border=""" & 0 & """ cellpadding=""" & 6 & """ cellspacing=""" & 1 & """ style=""background-color:#E6E6FA;border-style:hidden;"" width=""80%"">"
+                    strBodyText = strBodyText & "<table border=""0"" cellpadding=""6"" cellspacing=""1"" style=""background-color:#E6E6FA;border-style:hidden;"" width=""80%"">"
                     strBodyText = strBodyText & "<tbody> "
                     strBodyText = strBodyText & "<tr> "
                     strBodyText = strBodyText & "<td><strong>Qty</strong></td> "
@@ -744,7 +744,7 @@ Public Module clsUtilities
         sql_command_CUST.Dispose()
 
         dataTable.Dispose()
-        dtInvcNotes.Dispose()
+        dtLaborNotes.Dispose()
         sql_adapt.Dispose()
 
         Return strBodyText
@@ -870,7 +870,6 @@ Public Module clsUtilities
                 ds_SY_TAX_AUTH_RUL.Clear()
                 sql_adapt.Fill(ds_SY_TAX_AUTH_RUL)
                 If ds_SY_TAX_AUTH_RUL.Tables(0).Rows.Count > 0 Then
-                    Dim eTaxCategCod_1 = Convert.ToString(ds_SY_TAX_AUTH_RUL.Tables(0).Rows(0).Item("RUL_APPLY_TO_CATEG_MOD"))
                     ' When the first rule's mode is "C" and the caller passed "*", that rule's
                     ' TAX_CATEG_COD_1 becomes the category for every later rule and authority in
                     ' this call.
@@ -974,9 +973,6 @@ Public Module clsUtilities
         End If
 
         On Error GoTo err_CalcTaxAmts_Continue
-        If UBound(arrTaxAmts, 2) > 0 Then
-
-        End If
         GoTo err_CalcTaxAmts_Continue
 
 err_CalcTaxAmts:
@@ -1098,9 +1094,6 @@ err_CalcTaxAmts_Continue:
         End If
 
         On Error GoTo err_CalcTaxAmts_Continue
-        If UBound(arrTaxAmts, 2) > 0 Then
-
-        End If
         GoTo err_CalcTaxAmts_Continue
 
 err_CalcTaxAmts:
