@@ -758,16 +758,16 @@ Public Module clsUtilities
     ''' function returns Nothing.
     ''' </summary>
     Public Function CalcTaxAmts(ByVal dblTaxableAmt As Double, ByVal strTaxCode As String, ByVal strTaxCat As String) As String(,)
-        Dim pasArray(,) As String
+        Dim arrTaxAmts(,) As String
 
         If System.Web.HttpContext.Current.Session("Platform") = "CP" Then
-            pasArray = CalcTaxAmtsCP(dblTaxableAmt, strTaxCode, strTaxCat)
+            arrTaxAmts = CalcTaxAmtsCP(dblTaxableAmt, strTaxCode, strTaxCat)
         ElseIf System.Web.HttpContext.Current.Session("Platform") = "GP" Then
         ElseIf System.Web.HttpContext.Current.Session("Platform") = "PBS" Then
-            pasArray = CalcTaxAmtsPBS(dblTaxableAmt, strTaxCode)
+            arrTaxAmts = CalcTaxAmtsPBS(dblTaxableAmt, strTaxCode)
         End If
 
-        Return pasArray
+        Return arrTaxAmts
 
     End Function
 
